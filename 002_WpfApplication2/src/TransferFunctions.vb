@@ -284,6 +284,20 @@ Public Module TransferFunctions
             ' The brackets are needed because Set is a Visual Basic keyword.
             [Set](sF, sQ, sdB, sOrder)
         End Sub
+        ''' <summary>
+        ''' Stores the parameters, recalculates the coefficients starting from the pass-through
+        ''' section (b0 = a0 = 1, the rest 0), divides them by a0 for DigiFunction and samples the
+        ''' response into TF.
+        ''' </summary>
+        Sub [Set](ByVal F As Double, ByVal Q As Double, ByVal dB As Double, ByVal Order As Integer)
+            Me.F = F : Me.Q = Q : Me.dB = dB : Me.Order = Order
+            b0 = 1.0 : b1 = 0.0 : b2 = 0.0
+            a0 = 1.0 : a1 = 0.0 : a2 = 0.0
+            CalcBiquads()
+            b0 /= a0 : b1 /= a0 : b2 /= a0
+            a1 /= a0 : a2 /= a0
+            TF = New TransferFunction(AddressOf DigiFunction)
+        End Sub
         Function DigiFunction(ByVal FreqSweep As Double) As Complex
             ' Uses the Fs field. This local w0 hides the w0 field, which stays unchanged.
             Dim w0 As Double = (360 * (FreqSweep / Fs))
