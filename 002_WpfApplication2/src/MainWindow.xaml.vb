@@ -216,7 +216,7 @@ Class MainWindow
         FilterList.Add(FilterName, New cFilterParams(FilterName, FilterType, FilterFreq, FilterQ, FilterdB, FilterOrder, FilterX, FilterY))
         ControlPoints.Add(FilterName, GetBaseFunction(FilterType))
         ControlPoints(FilterName).Set(FilterFreq, FilterQ, FilterdB, CInt(FilterOrder))
-        SignalTracer1.AddFilter(FilterX, FilterY, FilterName, FilterType, "Q: " & Math.Round(FilterQ, 3).ToString, "", FilterFreq.ToString & "kHz")
+        SignalTracer1.AddFilter(FilterX, FilterY, FilterName, FilterType, "Q: " & Math.Round(FilterQ, 3).ToString, "", FilterFreq.ToString & "Hz")
 
     End Sub
 

@@ -39,6 +39,7 @@ Public Class AudioPlotter
         Magnitude
         Phase
         GroupDelay
+        Response
     End Enum
 
 
