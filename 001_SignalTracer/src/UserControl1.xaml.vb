@@ -164,6 +164,7 @@ Public Class SignalTracer
         TempLine.X2 = X
         TempLine.Y2 = Y
         TempLine.Stroke = Brushes.Black
+        TempLine.IsHitTestVisible = False
         FilterLayer.Children.Add(TempLine)
         IsLineDrawing = True
     End Sub
