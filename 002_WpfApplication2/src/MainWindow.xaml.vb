@@ -65,6 +65,9 @@ Class MainWindow
             Next PointName
 
             If HasFR Then
+                ' A chain of one filter holds that filter's own TF: correct a copy, so that a second
+                ' Calc does not correct it twice.
+                TF = New TransferFunctions.TransferFunction(Function(f As Double) 1.0) * TF
                 Dim tdB As Double = 0
                 Dim tFreq As Double = 0
                 Dim tmpi As Long = 0
