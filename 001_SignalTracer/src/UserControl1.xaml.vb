@@ -262,12 +262,13 @@ Public Class SignalTracer
         Dim Chains As New Dictionary(Of String, List(Of String))
 
         ' Only output blocks with an incoming link have a chain. For A to B to Out, the chain for
-        ' Out is [B, A], nearest first.
+        ' Out is [B, A], nearest first. A loop in the wiring ends the walk where it comes back to
+        ' a block already in the chain, or to the output itself.
         For Each Key In Previous.Keys
             If LCase(Types(Key)) = "output" Then
                 Current = Key
                 Dim Buffer As New List(Of String)
-                While Previous.ContainsKey(Current)
+                While Previous.ContainsKey(Current) AndAlso Previous(Current) <> Key AndAlso Not Buffer.Contains(Previous(Current))
                     Buffer.Add(Previous(Current))
                     Current = Previous(Current)
                 End While
