@@ -373,8 +373,9 @@ Public Class AudioPlotter
                 Drawn = True
 
                 ' A layer whose frequency and magnitude lengths differ is skipped in both the
-                ' magnitude and the phase pass.
-                If t.Frequency.Count = t.Magnitude.Count Then
+                ' magnitude and the phase pass, and one whose phase is missing or of another length
+                ' in the phase pass.
+                If t.Frequency.Count = t.Magnitude.Count AndAlso (z1 = 0 OrElse (t.Phase IsNot Nothing AndAlso t.Phase.Count = t.Frequency.Count)) Then
                     Line = New Media.StreamGeometry()
                     Using Context = Line.Open()
                         For i = 0 To t.Frequency.Count - 1
@@ -385,7 +386,7 @@ Public Class AudioPlotter
                             End If
                             ' Phase is clipped at ±720 degrees rather than at the ±450 axis
                             ' labels.
-                            If GraphType = GraphTypes.Phase And (t.Phase(i) < -720 Or t.Phase(i) > 720) Then Continue For
+                            If GraphType = GraphTypes.Phase AndAlso (t.Phase(i) < -720 Or t.Phase(i) > 720) Then Continue For
                             If GraphType = GraphTypes.Magnitude And (t.Magnitude(i) < -48 Or t.Magnitude(i) > 12) Then Continue For
 
                             Pos = OffsetX + (Math.Log(t.Frequency(i)) - StartPos) * xWidthRatio
