@@ -73,6 +73,7 @@ Class MainWindow
                 Dim tmpi As Long = 0
                 Dim slope As Double = 0
                 Dim tArray(UBound(FR_dB)) As Double
+                Dim tPhase(UBound(FR_dB)) As Double
                 For i As Integer = 0 To UBound(FR_dB)
                     tdB = FR_dB(i)
                     tFreq = FR_F(i)
@@ -86,10 +87,13 @@ Class MainWindow
                     ' -0.06, so -3 dB at 150 Hz; a measured +2 dB yields -1 dB.
                     slope = (TF.Magnitude(CInt(tmpi + 1)) - TF.Magnitude(CInt(tmpi))) / (TF.Frequency(CInt(tmpi + 1)) - TF.Frequency(CInt(tmpi)))
                     tArray(i) = (slope * tFreq) - (slope * TF.Frequency(CInt(tmpi))) + TF.Magnitude(CInt(tmpi)) + FR_dB(i)
+                    ' The model phase, interpolated the same way; the file carries no phase.
+                    tPhase(i) = TF.Phase(CInt(tmpi)) + (TF.Phase(CInt(tmpi + 1)) - TF.Phase(CInt(tmpi))) * (tFreq - TF.Frequency(CInt(tmpi))) / (TF.Frequency(CInt(tmpi + 1)) - TF.Frequency(CInt(tmpi)))
                 Next i
                 ' From here the chain's curve lies on the CSV frequency grid, not the model grid.
                 TF.Frequency = FR_F
                 TF.Magnitude = tArray
+                TF.Phase = tPhase
             End If
 
 

@@ -346,10 +346,7 @@ Public Module TransferFunctions
                 a2 = 0.0
             End Sub
             Public Overrides Function AnalogFunction(ByVal FreqSweep As Double) As Complex
-                Dim jω As Complex
-                jω = New Complex(0, 2.0 * Math.PI * F)
-
-                AnalogFunction = 1.0 / (jω * jω + jω / Q + 1.0)
+                AnalogFunction = 10 ^ (dB / 20.0)
             End Function
         End Class
 
@@ -372,7 +369,8 @@ Public Module TransferFunctions
             End Sub
             Public Overrides Function AnalogFunction(ByVal FreqSweep As Double) As Complex
                 Dim jω As Complex
-                jω = New Complex(0, 2.0 * Math.PI * F)
+                ' The sweep frequency normalised to the corner, so jω = j at FreqSweep = F.
+                jω = New Complex(0, FreqSweep / F)
 
                 AnalogFunction = 1.0 / (jω * jω + jω / Q + 1.0)
             End Function
@@ -397,7 +395,7 @@ Public Module TransferFunctions
             End Sub
             Public Overrides Function AnalogFunction(ByVal FreqSweep As Double) As Complex
                 Dim jω As Complex
-                jω = New Complex(0, 2.0 * Math.PI * F)
+                jω = New Complex(0, FreqSweep / F)
 
                 AnalogFunction = (jω * jω) / (jω * jω + jω / Q + 1.0)
             End Function
@@ -425,7 +423,7 @@ Public Module TransferFunctions
             Public Overrides Function AnalogFunction(ByVal FreqSweep As Double) As Complex
                 Dim jω As Complex
                 Dim A As Double
-                jω = New Complex(0, 2.0 * Math.PI * F)
+                jω = New Complex(0, FreqSweep / F)
                 A = 10 ^ (dB / 40.0)
 
                 AnalogFunction = (jω * jω + jω * (A / Q) + 1.0) / (jω * jω + jω / (A * Q) + 1.0)
@@ -453,7 +451,7 @@ Public Module TransferFunctions
             Public Overrides Function AnalogFunction(ByVal FreqSweep As Double) As Complex
                 Dim jω As Complex
                 Dim A As Double
-                jω = New Complex(0, 2.0 * Math.PI * F)
+                jω = New Complex(0, FreqSweep / F)
                 A = 10 ^ (dB / 40.0)
 
                 AnalogFunction = A * (jω * jω + (Math.Sqrt(A)) / Q * jω + A) / (A * jω * jω + (Math.Sqrt(A)) / Q * jω + 1.0)
@@ -482,7 +480,7 @@ Public Module TransferFunctions
             Public Overrides Function AnalogFunction(ByVal FreqSweep As Double) As Complex
                 Dim jω As Complex
                 Dim A As Double
-                jω = New Complex(0, 2.0 * Math.PI * F)
+                jω = New Complex(0, FreqSweep / F)
                 A = 10 ^ (dB / 40.0)
 
                 AnalogFunction = A * (A * jω * jω + Math.Sqrt(A) / Q * jω + 1.0) / (jω * jω + Math.Sqrt(A) / Q * jω + A)
@@ -505,7 +503,7 @@ Public Module TransferFunctions
             Public Overrides Function AnalogFunction(ByVal FreqSweep As Double) As Complex
                 Dim jω As Complex
                 Dim A As Double
-                jω = New Complex(0, 2.0 * Math.PI * F)
+                jω = New Complex(0, FreqSweep / F)
                 A = 10 ^ (dB / 40.0)
 
                 AnalogFunction = A * (A * jω * jω + Math.Sqrt(A) / Q * jω + 1.0) / (jω * jω + Math.Sqrt(A) / Q * jω + A)

@@ -1,4 +1,5 @@
 Imports Xunit
+Imports PribeNor
 
 ''' <summary>
 ''' Filter sections as MainWindow uses them: the classes that GetBaseFunction creates, then Set,
@@ -45,6 +46,18 @@ Public Class TransferFunctionsTests
         Dim Blank = Section(New BaseFunctionsCollection.BlankFunction, 200, 0.707, 0)
         Assert.All(Blank.Magnitude, Sub(dB) Assert.Equal(0.0, dB, 9))
         Assert.All(Blank.Phase, Sub(Degrees) Assert.Equal(0.0, Degrees, 9))
+    End Sub
+
+    <Fact>
+    Public Sub AnalogResponseFollowsTheSweepLikeTheDigitalOne()
+        For Each Filter As BaseFunction In {New BaseFunctionsCollection.LowPassFunction, New BaseFunctionsCollection.HighPassFunction,
+                New BaseFunctionsCollection.PEQFunction, New BaseFunctionsCollection.LowShelfFunction,
+                New BaseFunctionsCollection.HighShelfFunction, New BaseFunctionsCollection.GainFunction}
+            Filter.Set(1000, 0.707, 6, 0)
+            For Each f As Double In {100.0, 1000.0, 2000.0}
+                Assert.Equal(20 * Math.Log10(Complex.Abs(Filter.DigiFunction(f))), 20 * Math.Log10(Complex.Abs(Filter.AnalogFunction(f))), 0)
+            Next
+        Next
     End Sub
 
     <Fact>
