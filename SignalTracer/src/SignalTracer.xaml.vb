@@ -98,18 +98,18 @@ Public Class SignalTracer
     Sub SaveLine(ByRef PatchFrom As Object, ByRef PatchTo As Object)
         Try
             Dim PatchName As String = "From " & PatchFrom.FilterName & "_out to " & PatchTo.FilterName & "_in"
-            Dim NewLine As Boolean = False
-            ' NewLine is True when a link with this name already exists. Despite its name, it
-            ' means "duplicate", and then nothing is added.
+            Dim IsDuplicate As Boolean = False
+            ' IsDuplicate is True when a link with this name already exists, and then nothing is
+            ' added.
             For Each Line As Object() In Patches
                 If Line(0) = PatchName Then
-                    NewLine = True
+                    IsDuplicate = True
                     Exit For
                 End If
             Next
             ' A link from a block to itself is never stored. Each entry is {name, from block, to
             ' block, red flag}.
-            If NewLine = False And Not PatchFrom.FilterName = PatchTo.FilterName Then
+            If IsDuplicate = False And Not PatchFrom.FilterName = PatchTo.FilterName Then
                 Patches.Add({PatchName, PatchFrom, PatchTo, False})
             End If
             LinesRedraw()
