@@ -68,18 +68,16 @@ Class MainWindow
                 ' A chain of one filter holds that filter's own TF: correct a copy, so that a second
                 ' Calc does not correct it twice.
                 TF = New TransferFunctions.TransferFunction(Function(f As Double) 1.0) * TF
-                Dim tdB As Double = 0
                 Dim tFreq As Double = 0
                 Dim tmpi As Long = 0
                 Dim slope As Double = 0
                 Dim tArray(UBound(FR_dB)) As Double
                 Dim tPhase(UBound(FR_dB)) As Double
                 For i As Integer = 0 To UBound(FR_dB)
-                    tdB = FR_dB(i)
                     tFreq = FR_F(i)
-                    ' tmpi is not reset between rows, so the CSV frequencies must ascend. The 1399
-                    ' cap keeps tmpi + 1 at most 1400.
-                    Do Until (TF.Frequency(CInt(tmpi + 1)) >= tFreq Or tmpi >= 1399)
+                    ' tmpi is not reset between rows, so the CSV frequencies must ascend. The cap
+                    ' keeps tmpi + 1 at most MaxF.
+                    Do Until (TF.Frequency(CInt(tmpi + 1)) >= tFreq Or tmpi >= TransferFunctions.TransferFunction.MaxF - 1)
                         tmpi += 1
                     Loop
                     ' Linear interpolation of the model magnitude at the measured frequency, plus
@@ -161,7 +159,7 @@ Class MainWindow
             Case Else
                 tmpBf = New TransferFunctions.BaseFunctionsCollection.BlankFunction
         End Select
-        Return (tmpBf)
+        Return tmpBf
     End Function
 
 
@@ -261,12 +259,11 @@ Class MainWindow
         Next SignalDest
 
 
-        Dim tText As String = ""
         For Each SigName As String In Signals.Keys
-            For Each SigPath As String In Signals(SigName).Points
+            For Each PointName As String In Signals(SigName).Points
                 ' A filter shared by several chains is added to the plot once.
-                If AudioPlotter1.ControlPoints.ContainsKey(SigPath) = False Then AudioPlotter1.ControlPoints.Add(SigPath, {ControlPoints(SigPath).dB, ControlPoints(SigPath).F, ControlPoints(SigPath).Q})
-            Next SigPath
+                If AudioPlotter1.ControlPoints.ContainsKey(PointName) = False Then AudioPlotter1.ControlPoints.Add(PointName, {ControlPoints(PointName).dB, ControlPoints(PointName).F, ControlPoints(PointName).Q})
+            Next PointName
         Next SigName
 
         AudioPlotter1.AddControlPoints() 'Add correct points
@@ -294,7 +291,7 @@ Class MainWindow
         TextBox2.Text = tText
     End Sub
 
-    Private Sub Button3_Click(sender As Object, e As Windows.RoutedEventArgs) Handles Button1.Click
+    Private Sub Button1_Click(sender As Object, e As Windows.RoutedEventArgs) Handles Button1.Click
         ' Checked here because AddFilter returns silently on a duplicate.
         If FilterList.ContainsKey(TextBox2.Text) Then
             MsgBox("Filter with the same name is already exists.")
