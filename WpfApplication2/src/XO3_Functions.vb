@@ -54,7 +54,7 @@ Public Module XO3_Functions
     Public R10, R11, C10, C11 As Complex
 
     Function fBS(ByVal f As Double) As Complex
-        Dim BS1, R1, R2, C As Complex
+        Dim R1, R2, C As Complex
 
 
         R1 = Z(5.11, Rating.k)
@@ -62,13 +62,11 @@ Public Module XO3_Functions
         C = Z(0.1, Rating.uF)
         ' Arguments are positional: 10.22 k becomes BS's R1 and 5.11 k its R2, so the DC gain is
         ' 1.5 (about 3.5 dB).
-        BS1 = BS(f, C, R2, R1)
-
-        Return BS1
+        Return BS(f, C, R2, R1)
     End Function
 
     Function fNotch_Main(ByVal f As Double) As Complex
-        Dim R0, R1, R2, C0, C1, R33, C33 As Complex
+        Dim R0, R1, R2, C0, C1, R33 As Complex
 
         R0 = Z(5.11, Rating.k)
         R1 = Z(1, Rating.k)
@@ -81,18 +79,14 @@ Public Module XO3_Functions
     End Function
 
     Function fAllPass1(ByVal f As Double) As Complex
-        Dim R3, C3, AP1 As Complex
-        R3 = Z((2.37), Rating.k)
-        C3 = Z((27), Rating.nF)
+        Dim R3, C3 As Complex
+        R3 = Z(2.37, Rating.k)
+        C3 = Z(27, Rating.nF)
 
-        AP1 = AllPass(f, R3, C3)
-        Return AP1
+        Return AllPass(f, R3, C3)
     End Function
 
     Function fGain0(ByVal f As Double) As Complex
-        Dim G0 As Complex
-        G0 = GAIN(f, 1)
-
-        Return G0
+        Return GAIN(f, 1)
     End Function
 End Module
