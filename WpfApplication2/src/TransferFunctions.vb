@@ -66,22 +66,18 @@ Public Module TransferFunctions
     ''' </summary>
     Function AllPass(ByVal f As Double, ByVal R As Complex, ByVal C As Complex) As Complex
         Dim jω As Complex
-        Dim Allpass1 As Complex
         jω = New Complex(0, 2 * Math.PI * f)
 
 
-        Allpass1 = (jω * R * C - 1) / (jω * R * C + 1)
-
-        AllPass = Allpass1
+        AllPass = (jω * R * C - 1) / (jω * R * C + 1)
 
     End Function
 
     Function xNOTCH(ByVal f As Double, ByVal R0 As Complex, ByVal R1 As Complex, ByVal C0 As Complex, ByVal C1 As Complex, ByVal R2 As Complex, ByVal R3 As Complex) As Complex
         Dim jω As Complex
-        Dim NotchVal As Complex
 
         Dim Rin As Complex, ROUT As Complex
-        Dim Cin As Complex, CoutC0 As Complex, CoutC1 As Complex, Rm As Complex, Ratio As Complex
+        Dim Cin As Complex, Cout As Complex, Rm As Complex, Ratio As Complex
 
         jω = New Complex(0, 2 * Math.PI * f)
 
@@ -89,29 +85,25 @@ Public Module TransferFunctions
         ROUT = R1
 
         Cin = 1 / (jω * C0)
-        CoutC0 = 1 / (jω * C1)
+        Cout = 1 / (jω * C1)
 
         Rm = R2
-        CoutC1 = R3
 
         ' Ratio equals R3 / (R3 + 1/(jω·C1)), the share of the C1–R3 divider taken by R3. It tends
         ' to 0 at DC and to 1 at high frequency.
-        Ratio = 1 - 1 / (CoutC1 / CoutC0 + 1)
+        Ratio = 1 - 1 / (R3 / Cout + 1)
 
         ' Divider with Rin as the series element: the result is the remaining impedance over the
         ' total including Rin.
-        NotchVal = (ROUT + Cin + Ratio * CoutC0 + Ratio * Rm) / (Rin + ROUT + Cin + Ratio * CoutC0 + Ratio * Rm)
-
-        xNOTCH = NotchVal
+        xNOTCH = (ROUT + Cin + Ratio * Cout + Ratio * Rm) / (Rin + ROUT + Cin + Ratio * Cout + Ratio * Rm)
     End Function
 
 
     Function NOTCH(ByVal f As Double, ByVal R0 As Complex, ByVal C0 As Complex, ByVal R1 As Complex, ByVal R2 As Complex, ByVal C1 As Complex, ByVal R33 As Complex) As Complex
         Dim jω As Complex
-        Dim NotchVal As Complex
         jω = New Complex(0, 2 * Math.PI * f)
 
-        Dim Rin As Complex, Ropen As Complex, ClosedC0 As Complex, OpenR1 As Complex, Rm As Complex, CLoop As Complex
+        Dim Rin As Complex, ClosedC0 As Complex, OpenR1 As Complex, Rm As Complex, CLoop As Complex
 
         Rin = R0
         ClosedC0 = 1 / (jω * C0)
@@ -120,14 +112,10 @@ Public Module TransferFunctions
         CLoop = 1 / (jω * C1)
 
         ' Dividing by CLoop turns it back into the admittance jω·C1.
-        NotchVal = 1 + (Rin / (1 + ClosedC0 + OpenR1 * (1 + 1 / CLoop)))
-
-        NOTCH = NotchVal
+        NOTCH = 1 + (Rin / (1 + ClosedC0 + OpenR1 * (1 + 1 / CLoop)))
     End Function
 
     Function xProgram_Notch(ByVal F As Double, ByVal Fo As Double, ByVal dB As Double, ByVal Q As Double) As Complex 'Program_Notch(Freq,Fnotch, DB, Q)
-        Dim NotchVal As Complex
-
         Dim jω As Complex
         Dim ωo As Double
 
@@ -143,12 +131,10 @@ Public Module TransferFunctions
         ' is A in both branches. The response at Fo is therefore exactly dB, and it tends to 0 dB
         ' far from Fo. Q must be non-zero.
         If dB < 0 Then
-            NotchVal = (jω * jω + ωo / Q * jω + ωo * ωo) / (jω * jω + ωo / (Q * A) * jω + ωo * ωo)
+            xProgram_Notch = (jω * jω + ωo / Q * jω + ωo * ωo) / (jω * jω + ωo / (Q * A) * jω + ωo * ωo)
         Else
-            NotchVal = (jω * jω + ωo * A / Q * jω + ωo * ωo) / (jω * jω + ωo / Q * jω + ωo * ωo)
+            xProgram_Notch = (jω * jω + ωo * A / Q * jω + ωo * ωo) / (jω * jω + ωo / Q * jω + ωo * ωo)
         End If
-
-        xProgram_Notch = NotchVal
     End Function
 
     ''' <summary>
@@ -192,7 +178,7 @@ Public Module TransferFunctions
         a2 = 0.9798621412009217
         ' Two fixed sections in series; multiplying their responses adds their dB magnitudes and
         ' their phases.
-        Dim battletank As Complex = Program_Biquad(F, b0, b1, b2, a1, a2)
+        Dim FirstSection As Complex = Program_Biquad(F, b0, b1, b2, a1, a2)
 
         'Программный нотч
         b0 = 0.9079572476659492
@@ -200,7 +186,7 @@ Public Module TransferFunctions
         b2 = 0.9079572476659492
         a1 = -1.797533311852618
         a2 = 0.8159144953318986
-        Program_Notch = battletank * Program_Biquad(F, b0, b1, b2, a1, a2)
+        Program_Notch = FirstSection * Program_Biquad(F, b0, b1, b2, a1, a2)
 
 
         'Программный нотч очень сильный, так что собираем по кускам
@@ -213,7 +199,6 @@ Public Module TransferFunctions
     ''' </summary>
     Function BS(ByVal f As Double, ByVal C1 As Complex, ByVal R1 As Complex, ByVal R2 As Complex) As Complex
         Dim jω As Complex
-        Dim BS1 As Complex
         jω = New Complex(0, 2 * Math.PI * f)
         Dim Z1 As Complex, Yc As Complex
 
@@ -221,9 +206,7 @@ Public Module TransferFunctions
         Z1 = 1 / (jω * C1)
         Yc = R2 * Z1 / (R2 + Z1)
 
-        BS1 = 1 + Yc / R1
-
-        BS = BS1
+        BS = 1 + Yc / R1
     End Function
 
     Function SK(ByVal Z1 As Complex, ByVal Z2 As Complex, ByVal Z3 As Complex, ByVal Z4 As Complex) As Complex
@@ -235,39 +218,31 @@ Public Module TransferFunctions
 
     Function LR2HP(ByVal f As Double, ByVal C1 As Complex, ByVal C2 As Complex, ByVal R1 As Complex, ByVal R2 As Complex) As Complex
         Dim jω As Complex
-        Dim LR2HP1 As Complex
         jω = New Complex(0, 2 * Math.PI * f)
-        Dim Za As Complex, Zb As Complex, Zc As Complex, Z1 As Complex, Z2 As Complex
+        Dim Za As Complex, Zb As Complex, Z1 As Complex, Z2 As Complex
         ' Z1 takes R2 and Z2 takes R1, the mirror of the order in LR2LP.
         Z1 = R2 : Z2 = R1
         Za = 1 / (jω * C1)
         Zb = 1 / (jω * C2)
-        Zc = SK(Za, Zb, Z1, Z2)
-
-        LR2HP1 = Zc
-        LR2HP = LR2HP1
+        LR2HP = SK(Za, Zb, Z1, Z2)
     End Function
 
     Function LR2LP(ByVal f As Double, ByVal C1 As Complex, ByVal C2 As Complex, ByVal R1 As Complex, ByVal R2 As Complex) As Complex
         Dim jω As Complex
-        Dim LR2LP1 As Complex
         jω = New Complex(0, 2 * Math.PI * f)
-        Dim Z1 As Complex, Z2 As Complex, Za As Complex, Zb As Complex, Zc As Complex
+        Dim Z1 As Complex, Z2 As Complex, Za As Complex, Zb As Complex
         Z1 = R1 : Z2 = R2
         Za = 1 / (jω * C1)
         Zb = 1 / (jω * C2)
-        Zc = SK(Z1, Z2, Za, Zb)
-
-        LR2LP1 = Zc
-        LR2LP = LR2LP1
+        LR2LP = SK(Z1, Z2, Za, Zb)
 
     End Function
 
+    ''' <summary>
+    ''' Holds one filter section: its parameters, the coefficients filled by CalcBiquads, and the
+    ''' digital and analog response evaluators.
+    ''' </summary>
     Partial Class BaseFunction
-        ''' <summary>
-        ''' Holds one filter section: its parameters, the coefficients filled by CalcBiquads, and
-        ''' the digital and analog response evaluators.
-        ''' </summary>
         Public Fs As Long = 44100
         Public DrawBiquad As Boolean
         Public F, Q, dB As Double
@@ -533,11 +508,11 @@ Public Module TransferFunctions
     ''' </summary>
     Class TransferFunction
         'Всего от 20Гц до 20000Гц.
-        Public Value(1400) As Complex 'точки по оси Y
-        Public Frequency(1400) As Double
-        Public Magnitude(1400) As Double
-        Public Phase(1400) As Double
-        Public GroupDelay(1400) As Double
+        Public Value(MaxF) As Complex 'точки по оси Y
+        Public Frequency(MaxF) As Double
+        Public Magnitude(MaxF) As Double
+        Public Phase(MaxF) As Double
+        Public GroupDelay(MaxF) As Double
         Public Const MaxF As Integer = 1400
         Sub New(ByRef F As Func(Of Double, Complex))
             For i As Integer = 0 To MaxF
