@@ -266,7 +266,7 @@ Public Class AudioPlotter
         LabelsLayer.Children.Clear()
         Dim PG As New PathGeometry
         Dim GridGeometry As New PathGeometry
-        Dim Pathy As Path
+        Dim MajorGridPath As Path
         Dim GridPath As Path
         Dim i As Integer
         Dim Pos As Double = 0
@@ -309,9 +309,9 @@ Public Class AudioPlotter
         GridPath.Data = GridGeometry
         GridPath.Stroke = Brushes.LightGray
         PG.Freeze()
-        Pathy = New Path
-        Pathy.Data = PG
-        Pathy.Stroke = Brushes.Gray
+        MajorGridPath = New Path
+        MajorGridPath.Data = PG
+        MajorGridPath.Stroke = Brushes.Gray
 
         PutLabel("F(Hz)", Width - 20, Height + 2, DC, "Left", 24)
         PutLabel("Magnitude (dB)", OffsetX - 27, OffsetY - 15, DC, "Left", 100)
@@ -319,7 +319,7 @@ Public Class AudioPlotter
 
         GridLayer.Children.Clear()
         GridLayer.Children.Add(GridPath)
-        GridLayer.Children.Add(Pathy)
+        GridLayer.Children.Add(MajorGridPath)
 
     End Sub
 
@@ -334,11 +334,10 @@ Public Class AudioPlotter
         End If
 
         Dim PP As System.Windows.Shapes.Path
-        Dim Drawn As Boolean
+        Dim StartFigure As Boolean
         Dim i As Long
         Dim g As System.Windows.Shapes.Path
-        Dim Pos As Double = 0
-        Drawn = True
+        StartFigure = True
 
 
         Dim Line As Media.StreamGeometry
@@ -362,20 +361,20 @@ Public Class AudioPlotter
 
         ' Loop through layers and draw magnitude and phase plots.
 
-        Dim z1 As Integer = 0
+        Dim Pass As Integer = 0
         Dim t As sGraphLayer
         ' The outer loop runs all magnitude curves first, then all phase curves, so phase curves
         ' sit above magnitude curves.
-        For z1 = 0 To 1
+        For Pass = 0 To 1
             For Each t In Layers
-                If z1 = 0 Then GraphType = GraphTypes.Magnitude
-                If z1 = 1 Then GraphType = GraphTypes.Phase
-                Drawn = True
+                If Pass = 0 Then GraphType = GraphTypes.Magnitude
+                If Pass = 1 Then GraphType = GraphTypes.Phase
+                StartFigure = True
 
                 ' A layer whose frequency and magnitude lengths differ is skipped in both the
                 ' magnitude and the phase pass, and one whose phase is missing or of another length
                 ' in the phase pass.
-                If t.Frequency.Count = t.Magnitude.Count AndAlso (z1 = 0 OrElse (t.Phase IsNot Nothing AndAlso t.Phase.Count = t.Frequency.Count)) Then
+                If t.Frequency.Count = t.Magnitude.Count AndAlso (Pass = 0 OrElse (t.Phase IsNot Nothing AndAlso t.Phase.Count = t.Frequency.Count)) Then
                     Line = New Media.StreamGeometry()
                     Using Context = Line.Open()
                         For i = 0 To t.Frequency.Count - 1
@@ -389,7 +388,7 @@ Public Class AudioPlotter
                             If GraphType = GraphTypes.Phase AndAlso (t.Phase(i) < -720 Or t.Phase(i) > 720) Then Continue For
                             If GraphType = GraphTypes.Magnitude And (t.Magnitude(i) < -48 Or t.Magnitude(i) > 12) Then Continue For
 
-                            Pos = OffsetX + (Math.Log(t.Frequency(i)) - StartPos) * xWidthRatio
+                            XPos = OffsetX + (Math.Log(t.Frequency(i)) - StartPos) * xWidthRatio
 
                             If GraphType = GraphTypes.Phase Then
                                 ' 0 degrees is the sixth phase row (index 5) and each row is 90
@@ -402,12 +401,11 @@ Public Class AudioPlotter
                                 YPos = OffsetY + ((-t.Magnitude(i)) / 3) * yMagnitudeRatio + 4 * yMagnitudeRatio
                             End If
 
-                            XPos = Pos
                             ' The first kept sample of each curve starts the figure, and each
                             ' later sample adds a segment from it.
-                            If Drawn Then
+                            If StartFigure Then
                                 Context.BeginFigure(New System.Windows.Point(XPos, YPos), False, False)
-                                Drawn = False
+                                StartFigure = False
                             Else
                                 Context.LineTo(New System.Windows.Point(XPos, YPos), True, True)
                             End If
@@ -418,7 +416,7 @@ Public Class AudioPlotter
 
                     g = New Path
                     g.Data = Line
-                    If z1 = 0 Then
+                    If Pass = 0 Then
                         g.Stroke = t.MagnitudeColor
                     Else
                         g.Stroke = t.PhaseColor
@@ -444,17 +442,15 @@ Public Class AudioPlotter
         ' does not reassign those fields.
         Dim MoveEllipse As EllipseGeometry
         Dim F As Double
-        Dim PathName As String
         Dim PathEllipse As Path
-        Dim Index As String
-        For Each Index In ControlPoints.Keys
-            PathName = Index
-            dB = ControlPoints(Index)(0)
-            F = ControlPoints(Index)(1)
+        Dim PointName As String
+        For Each PointName In ControlPoints.Keys
+            dB = ControlPoints(PointName)(0)
+            F = ControlPoints(PointName)(1)
             PathEllipse = New Path
             ' Each key becomes Path.Name, which WPF accepts only if it is a valid element name.
             ' CalcPos and xMouseDown look the point up again by this name.
-            PathEllipse.Name = PathName
+            PathEllipse.Name = PointName
             MoveEllipse = New EllipseGeometry(New Point() With {.X = OffsetX + (Math.Log(F) - StartPos) * xWidthRatio, .Y = OffsetY + (-dB / 3) * yMagnitudeRatio + 4 * yMagnitudeRatio}, 4, 4)
             PathEllipse.Data = MoveEllipse
             PathEllipse.Stroke = Brushes.Black
@@ -463,7 +459,7 @@ Public Class AudioPlotter
         Next
     End Sub
 
-    Private Sub xMouseMove(ByVal Sender As Object, ByVal args As MouseEventArgs) Handles Griddy.MouseMove
+    Private Sub xMouseMove(ByVal Sender As Object, ByVal args As MouseEventArgs) Handles PlotGrid.MouseMove
 
         If Move And args.LeftButton = MouseButtonState.Pressed Then
             ' Move ellipse
@@ -495,9 +491,8 @@ Public Class AudioPlotter
             ' each row is 3 dB. Example: Y = OffsetY + 2 * yMagnitudeRatio gives 6 dB. The result
             ' is rounded to 0.1 dB.
             EllipseDB = Math.Round(-3 * (EllipsePos.Y - OffsetY - 4 * yMagnitudeRatio) / yMagnitudeRatio, 1)
-            ' Inverse of the log X mapping. The hard-coded 20 must match the first xAxis
-            ' frequency, since it stands in for StartPos. The result is rounded to whole Hz.
-            EllipseFrequency = Math.Round(Math.E ^ (Math.Log(20) + (EllipsePos.X - OffsetX) / xWidthRatio))
+            ' Inverse of the log X mapping. The result is rounded to whole Hz.
+            EllipseFrequency = Math.Round(Math.E ^ (StartPos + (EllipsePos.X - OffsetX) / xWidthRatio))
             dB = EllipseDB
             F = EllipseFrequency
             ' A vertical drag of 100 px changes Q by 5. With the pointer level with the centre, Q
@@ -522,12 +517,12 @@ Public Class AudioPlotter
         MoveEllipse = Nothing
     End Sub
 
-    Private Sub xMouseUp(ByVal Sender As Object, ByVal args As MouseButtonEventArgs) Handles Griddy.MouseUp
+    Private Sub xMouseUp(ByVal Sender As Object, ByVal args As MouseButtonEventArgs) Handles PlotGrid.MouseUp
         Ellipse_MoveStop()
     End Sub
 
 
-    Private Sub xMouseDown(ByVal Sender As Object, ByVal args As MouseButtonEventArgs) Handles Griddy.MouseDown
+    Private Sub xMouseDown(ByVal Sender As Object, ByVal args As MouseButtonEventArgs) Handles PlotGrid.MouseDown
         If Move = True Then
             Exit Sub
         End If
@@ -548,7 +543,7 @@ Public Class AudioPlotter
         End Try
     End Sub
 
-    Private Sub xMouseOut() Handles Griddy.MouseLeave
+    Private Sub xMouseOut() Handles PlotGrid.MouseLeave
         Ellipse_MoveStop()
     End Sub
 
